@@ -521,10 +521,10 @@ Public Class WADsBIXDoc
             aParsedString = BExFileServices.ForceUTF8EncodingDeclarationinXML(aParsedString)
             r.LoadXml(aParsedString)
         Catch exp As XmlException
-            ' The repair depends on the wording of the exception message. A message with other
-            ' wording or in another language skips the repair and is handled like any other
-            ' XmlException.
-            Dim lUndeclaredMatch As Match = Regex.Match(exp.Message, "'([^']+)' is an undeclared namespace")
+            ' The repair depends on the wording of the exception message, "'x' is an undeclared
+            ' namespace" or "'x' is an undeclared prefix". A message with other wording or in
+            ' another language skips the repair and is handled like any other XmlException.
+            Dim lUndeclaredMatch As Match = Regex.Match(exp.Message, "'([^']+)' is an undeclared (namespace|prefix)")
             If lUndeclaredMatch.Success Then
                 ' The sample's xmlns declarations replace entries in iNamespaces. When the caller
                 ' passed no table, that table is the shared msNamespaceHash, so prefixes taken
