@@ -15,7 +15,7 @@ Public Class WADsMessages
 
     ''' <summary>
     ''' Message read from a bi:message element of the message collection; msgtype decides the
-    ''' state and the parameters come from its bi:param children.
+    ''' state and the parameters come from its bi:par children.
     ''' </summary>
     Private Class MessagePreExecution
         Inherits com.sap.bi.et.common.BExSB.BExSBMsg
@@ -45,12 +45,12 @@ Public Class WADsMessages
             End Select
             Longtext = iNode.GetAttribute("longtext")
             Me.fRawMsgText = iNode.GetAttribute("text")
-            Me.NodeAdress = iNode.GetAttribute("nodeAdress")
+            Me.NodeAdress = iNode.GetAttribute("nodeAddress")
 
             Dim ParameterTextAsArrayList As New ArrayList
             Dim ParameterAdressAsArraylist As New ArrayList
             Dim ParameterNode As XmlElement
-            For Each ParameterNode In iNode.SelectNodes("./bi:param", wadconst.BINamespaceManager.xmlnsmgr)
+            For Each ParameterNode In iNode.SelectNodes("./bi:par", wadconst.BINamespaceManager.xmlnsmgr)
                 Log.Debug.Assert(Not ParameterNode.HasAttribute("value"), "No information provided")
                 Log.Debug.Assert(ParameterNode.HasAttribute("nr"), "No information provided")
                 ' The nr value is used directly as the array index, so nr "1" lands at index 1
