@@ -11,6 +11,19 @@ Imports com.sap.bi.et.common
 
 Public Class WADBITEXT
     Public Shared Function ExtractBITEXT(ByVal iFullFN As String, Optional ByVal iPathPrefix As String = "") As Boolean
+        ' True when the file is XML with at least one bi:text element to translate.
+        Dim lXMLDoc As BExXMLDoc = New BExXMLDoc()
+        Try
+            lXMLDoc.LoadFileFN(iFullFN)
+        Catch lex As Exception
+            Log.Debug.Exception("Loading file " & iFullFN & " Failed : ", lex)
+            Return False
+        End Try
+        If lXMLDoc.SelectSingleNode("//bi:text", BINamespaceManager.xmlnsmgr) Is Nothing Then
+            Log.Push("$ no bi:text in " & iFullFN)
+            Return False
+        End If
+        Return True
     End Function
     Public Shared Function DocumentTextReplace(ByVal iOldFN As String, ByVal iNewFN As String, Optional ByVal iPathPrefix As String = "") As Boolean
         Dim lXMLDoc As BExXMLDoc = New BExXMLDoc()

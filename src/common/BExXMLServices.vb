@@ -22,6 +22,14 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
             Load(BExFileServices.ResolveFilename(iFileFN))
         End Sub
 
+        ''' <summary>
+        ''' Creates the file's folder when it is missing.
+        ''' </summary>
+        Public Overrides Sub Save(ByVal iFileFN As String)
+            BExFileServices.CreatePath(BExFileServices.ExtractPath(iFileFN))
+            MyBase.Save(iFileFN)
+        End Sub
+
     End Class
 
     Public Class BExXMLShared
