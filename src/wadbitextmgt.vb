@@ -192,6 +192,12 @@ Public Class WADBiTextNodes
     End Function
 
     Private Shared Sub implSetCanonicText(ByVal iParamNode As XmlElement, ByVal iString As String)
+        ' A canonic string becomes the bi:text child; any other text becomes the value.
+        If isCanonicString(iString) AndAlso toBiTextNode(iParamNode, iString) Then
+            Return
+        End If
+        BExXMLShared.removeAllChildren(iParamNode)
+        iParamNode.SetAttribute("value", iString)
     End Sub
 
     Public Shared Function getDisplayText(ByVal pParentNode As XmlNode) As String
@@ -207,12 +213,19 @@ Public Class WADBiTextNodes
 
     Public Shared Function toCanonicText(ByVal iParamNode As XmlNode) As String
         If Not WADsBIXDoc.isParamNode(iParamNode) Then Log.Debug.Assert(False, "Not Implemented !", "")
-
+        Dim lBiText As XmlNode = iParamNode.SelectSingleNode("bi:text", BINamespaceManager.xmlnsmgr)
+        If lBiText IsNot Nothing Then
+            Return WADsBIText.biTextNodeToString(CType(lBiText, XmlElement), True)
+        End If
+        Return CType(iParamNode, XmlElement).GetAttribute("value")
     End Function
 
     Public Shared Function toBiTextNode(ByVal iParamNode As XmlElement, ByVal iString As String) As Boolean
         If Not WADsBIXDoc.isParamNode(iParamNode) Then Log.Debug.Assert(False, "Not Implemented !", "")
-
+        ' The string becomes the only child, a text node that WADsBIText turns into bi:text.
+        BExXMLShared.removeAllChildren(iParamNode)
+        WADsBIText.textNodeToBIText(CType(iParamNode.AppendChild(iParamNode.OwnerDocument.CreateTextNode(iString)), XmlText))
+        Return hasBiText(iParamNode)
     End Function
 
     Public Shared Function isCanonicString(ByVal iString As String) As Boolean
@@ -230,7 +243,7 @@ Public Class WADBiTextNodes
     End Function
 
     Public Shared Function hasBiText(ByVal iNode As XmlNode) As Boolean
-
+        Return iNode.SelectSingleNode("bi:text", BINamespaceManager.xmlnsmgr) IsNot Nothing
     End Function
 
     Public Shared Function isBiTextCapableNode(ByVal iNode As XmlNode) As Boolean
