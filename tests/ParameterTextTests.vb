@@ -6,7 +6,6 @@ Imports Xunit
 Public Class ParameterTextTests
 
     Private Const cCanonic As String = "[bi:text;program=ZWAD_TEXTS;key=001;Sales overview]"
-    Private Shared ReadOnly cNS As XmlNamespaceManager = com.sap.bi.et.wad.wadconst.BINamespaceManager.xmlnsmgr
 
     <Fact>
     Public Sub SetCanonicTextStoresBackendAndDirectTexts()

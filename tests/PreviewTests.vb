@@ -7,8 +7,6 @@ Imports Xunit
 
 Public Class PreviewTests
 
-    Private Shared ReadOnly cNS As XmlNamespaceManager = com.sap.bi.et.wad.wadconst.BINamespaceManager.xmlnsmgr
-
     ''' <summary>The size of the PNG file a file:// URL points at.</summary>
     Private Shared Function ImageSize(ByVal iURL As String) As Size
         Using lImage As New Bitmap(New Uri(iURL).LocalPath)

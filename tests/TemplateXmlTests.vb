@@ -6,7 +6,6 @@ Imports Xunit
 Public Class TemplateXmlTests
 
     Private Const cBI As String = "http://xml.sap.com/2005/01/bi/wad/bisp"
-    Private Shared ReadOnly cNS As XmlNamespaceManager = com.sap.bi.et.wad.wadconst.BINamespaceManager.xmlnsmgr
 
     ''' <summary>The element, in a document of its own, with the bi prefix declared.</summary>
     Friend Shared Function BIElement(ByVal iXml As String) As XmlElement
