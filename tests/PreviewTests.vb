@@ -43,6 +43,7 @@ Public Class PreviewTests
         Assert.Equal(New Size(90, 20), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' type='TEXT' width='90' height='100' text0='T'/>")))
         Assert.Equal(New Size(200, 22), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='300' height='300' withinTNT='X'/>")))
         Assert.Equal(New Size(120, 40), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' type='IFRAME' width='120' height='40' text0='http://x'/>")))
+        Assert.Equal(New Size(50, 1), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' width='50' height='0'/>")))
         Assert.Equal(New Size(420, 70), ImageSize(DesignerSrc("<div id='P1_WRAPPER' width='420'><img id='P1' SAPBWTEMP='REPL' type='ITEM' fixwidth='100%' fixheight='70'/></div>")))
         Assert.Equal("", DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='5001' height='10'/>"))
 
