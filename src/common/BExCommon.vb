@@ -95,10 +95,11 @@ Namespace Global.com.sap.bi.et.common
         Public Shared Function GetRegAppSettingBool(ByVal iSection As String, ByVal iKey As String, ByVal iDefault As Boolean) As Boolean
             Try
                 Using lKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\WADServices\" & iSection)
-                    If lKey Is Nothing OrElse lKey.GetValue(iKey) Is Nothing Then
+                    Dim lValue As Object = If(lKey Is Nothing, Nothing, lKey.GetValue(iKey))
+                    If lValue Is Nothing Then
                         Return iDefault
                     End If
-                    Return CBool(lKey.GetValue(iKey))
+                    Return CBool(lValue)
                 End Using
             Catch ex As Exception
                 Log.Debug.Exception(ex, iSection & "\" & iKey)
