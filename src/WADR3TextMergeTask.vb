@@ -54,6 +54,7 @@ Public Class WADR3TextMergeTask
         ' Kept as the prefix that TranslateREPLACING cuts off each source path.
         FrontEndDirectoryFN = iDirFN
         If FullFileList IsNot Nothing Then FullFileList.Clear()
+        If FileList IsNot Nothing Then FileList.Clear()
         Dim Filter As String
         For Each Filter In iFilters
             GetAllFiles(iDirFN, Filter, FullFileList)

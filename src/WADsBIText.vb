@@ -74,7 +74,7 @@ Public Class WADsBIText
     ''' sTextMap reads back at most two attributes.
     ''' </summary>
     Public Shared Function biTextNodeToString(ByVal ibiTextNode As XmlElement, ByVal iTechMode As Boolean) As String
-        Dim textValue As String = ibiTextNode.InnerText
+        Dim textValue As String = escapeBracket(ibiTextNode.InnerText)
         Dim newValue As String = "[bi:text;"
         Dim item As XmlAttribute
         For Each item In ibiTextNode.Attributes

@@ -515,8 +515,7 @@ Public Class WADsBIXDoc
 
     Private Shared Sub LoadXMLForcingNamespaces(ByVal r As BExXMLDoc, ByRef aParsedString As String, ByVal iSample As String, ByVal iNamespaces As Hashtable)
         ' Only an undeclared-prefix error is repaired and retried. Any other XmlException is
-        ' logged, unless its message contains "bi", and is not rethrown, so callers get no
-        ' exception from it.
+        ' logged, unless its message contains "bi", and rethrown to the caller.
         Try
             aParsedString = BExFileServices.ForceUTF8EncodingDeclarationinXML(aParsedString)
             r.LoadXml(aParsedString)
@@ -565,6 +564,7 @@ Public Class WADsBIXDoc
             If Not exp.Message.Contains("bi") Then
                 Log.Trace.Exception(exp, Nothing)
             End If
+            Throw exp
         End Try
     End Sub
     ''' <summary>
@@ -611,8 +611,8 @@ Public Class WADsBIXDoc
     ''' <summary>
     ''' Walks up from iNode to the nearest ancestor-or-self that is item, command or data_provider
     ''' in the bi namespace. AndAlso binds tighter than OrElse, so the flag only guards the two
-    ''' cmd_* names. The flag is not passed on, so ancestors are always tested with the cmd_* names
-    ''' included. An XmlAttribute has no ParentNode, so an attribute yields Nothing.
+    ''' cmd_* names. The flag is passed on to the ancestors. An XmlAttribute has no ParentNode, so
+    ''' an attribute yields Nothing.
     ''' </summary>
     Public Shared Function GetBIContextElement(ByVal iNode As XmlNode, Optional ByVal iItemParameterUnAware As Boolean = False) As XmlElement
         If (iNode.NamespaceURI = "http://xml.sap.com/2005/01/bi/wad/bisp") Then
@@ -630,7 +630,7 @@ Public Class WADsBIXDoc
         If (iNode.ParentNode Is Nothing) Then
             Return Nothing
         End If
-        Return GetBIContextElement(iNode.ParentNode)
+        Return GetBIContextElement(iNode.ParentNode, iItemParameterUnAware)
     End Function
     ''' <summary>
     ''' Commands read TARGET_DATA_PROVIDER_REF and other contexts DATA_PROVIDER_REF. Nothing comes
@@ -779,7 +779,7 @@ Public Class WADsBIXDoc
     ''' </summary>
     Private Shared Function countPrecedingSiblings(ByVal iElement As XmlElement, ByVal iNameAttributeValue As String) As String
         'CountPrecedingSiblingWithName
-        Dim lName As String = iElement.LocalName
+        Dim lName As String = iElement.Name
         Dim len As Integer = -1
         Dim sibling As XmlNode = iElement
         While Not sibling.PreviousSibling Is Nothing
@@ -1769,8 +1769,7 @@ Public Class WADsBIXDoc
 
         ''' <summary>
         ''' MoveToParent moves the navigator passed in, so callers needing its position should pass
-        ''' a clone. Only a name attribute in the bi namespace is read; an unprefixed name attribute
-        ''' has no namespace.
+        ''' a clone. Without an id, the name attribute (no namespace) gives the @id.
         ''' </summary>
         Public Shared Function GetTagLocation(ByVal iXMLNode As System.Xml.XPath.XPathNavigator) As String
             If iXMLNode Is Nothing Then
@@ -1794,7 +1793,7 @@ Public Class WADsBIXDoc
 
             Dim lHvalue As String = iXMLNode.GetAttribute("id", "")
             If lHvalue = "" Then
-                lHvalue = iXMLNode.GetAttribute("name", "http://xml.sap.com/2005/01/bi/wad/bisp")
+                lHvalue = iXMLNode.GetAttribute("name", "")
             End If
             If lHvalue <> String.Empty Then
                 lXPATH &= ("@id='" & (lHvalue & "'"))

@@ -237,7 +237,7 @@ Public Class WADsMessages
                         paramCounter += 1
                         ' nr "1" to "4" maps to index 0 to 3; any other nr falls back to the
                         ' running position, so a third par with an unknown nr goes to
-                        ' Params(3).
+                        ' Params(2).
                         Select Case iParamNode.GetAttribute("nr")
                             Case "1"
                                 returnvalue.Params(0) = iParamNode.GetAttribute("text")
@@ -249,7 +249,7 @@ Public Class WADsMessages
                                 returnvalue.Params(3) = iParamNode.GetAttribute("text")
                             Case Else
                                 Log.Debug.Fail("strange Parameter index " + iNode.OuterXml)
-                                If paramCounter < 5 Then returnvalue.Params(paramCounter) = iParamNode.GetAttribute("text")
+                                If paramCounter < 5 Then returnvalue.Params(paramCounter - 1) = iParamNode.GetAttribute("text")
                         End Select
                     End If
                 Next

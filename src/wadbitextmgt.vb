@@ -66,8 +66,8 @@ Public Class WADBITEXT
                     End If
                 End If
 
-                'replace node with text node
-                BExXMLShared.replaceWithTextNode(iXMLNode, lText)
+                'replace node with text node, then go on with its following siblings
+                ReplaceTexts(BExXMLShared.replaceWithTextNode(iXMLNode, lText).NextSibling)
             Else
                 ' The walk goes to the first child, then to the next sibling, so one call covers
                 ' the whole subtree and all following siblings. Recursion depth grows with the

@@ -9,7 +9,7 @@ Public Class MessagesTests
 
     Private Const cSource As String = "<messages xmlns:m='http://xml.sap.com/2005/01/bi/wad/metadata/internal1' xmlns:h='http://www.w3.org/1999/xhtml'>" &
         "<h:msg msgclass='ZWAD' msgno='001' level='WARNING' text='old &amp;1' nodeAddress='N2'><par text='P1'/></h:msg>" &
-        "<m:message msgtype='E' msgclass='ZWAD' msgno='001' text='Item &amp;1 not found' nodeAddress='N1'><m:par nr='1' text='CHART_1'/></m:message>" &
+        "<m:message msgtype='E' msgclass='ZWAD' msgno='001' text='Item &amp;1 not found' nodeAddress='N1'><m:par text='CHART_1'/></m:message>" &
         "<h:msg msgclass='ZX' msgno='9' text='plain'/></messages>"
 
     Private Shared Function Attributes(ByVal iDoc As BExXMLDoc, ByVal iName As String) As String

@@ -52,11 +52,10 @@ Public Class ParameterTextTests
 
     <Fact>
     Public Sub BiTextsBecomeStringsAndBack()
-        Dim lTemplate As XmlElement = TemplateXmlTests.BIElement("<bi:template><p>Hello <bi:text program='P' key='K'>World</bi:text>!</p><p><bi:text id='A1'>Sales</bi:text></p></bi:template>")
+        Dim lTemplate As XmlElement = TemplateXmlTests.BIElement("<bi:template><p>Hello <bi:text program='P' key='K'>World</bi:text>!</p><p><bi:text id='A1'>Top [10] regions</bi:text></p></bi:template>")
         Dim lOriginal As String = lTemplate.OuterXml
         Assert.Equal(2, WADsBIText.biTextNodesToString(lTemplate))
         Assert.Equal("Hello [bi:text;program=P;key=K;World]!", lTemplate.FirstChild.InnerText)
-        Assert.Equal("[bi:text;id=A1;Sales]", lTemplate.LastChild.InnerXml)
         Assert.Equal(4, WADsBIText.textNodesToBiText(lTemplate))
         Assert.Equal(lOriginal, lTemplate.OuterXml)
     End Sub

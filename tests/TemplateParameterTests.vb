@@ -29,6 +29,11 @@ Public Class TemplateParameterTests
         Assert.Equal("L|3", lCreated.GetAttribute("name") & "|" & lCreated.GetAttribute("index"))
         Assert.Same(lCreated, WADsBIXDoc.Simple.getParameterNodeCreating(lItem, "L[3]"))
         Assert.Same(lCreated, WADsBIXDoc.Simple.getParameterNode(lItem, "L[3]"))
+
+        WADsBIXDoc.Simple.setParameter(lItem, "AXES/AXIS[@index=""3""]", "v")
+        WADsBIXDoc.Simple.setParameter(lItem, "AXES/AXIS[@index=""3""]", "v")
+        Assert.Equal(1, lItem.SelectNodes("bi:param[@name='AXES']/bi:param[@name='AXIS' and @index='3']", cNS).Count)
+        Assert.Equal("v", WADsBIXDoc.Simple.getParameterValueOrDefault(lItem, "AXES/AXIS[@index=""3""]", "none"))
     End Sub
 
 End Class

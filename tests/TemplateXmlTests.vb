@@ -20,6 +20,11 @@ Public Class TemplateXmlTests
         Assert.Equal(cBI, lItem.DocumentElement.NamespaceURI)
         Assert.Equal("Q", lItem.DocumentElement.GetAttribute("name"))
         Assert.True(WADsBIXDoc.isBIXMLSubTree("<bi:item><bi:param name='A'></bi:param></bi:item>"))
+        Dim lMessage As String = ""
+        Assert.Null(WADsBIXDoc.MakeBIXMLSubTreeXMLDocument("<bi:item name='Q'>", lMessage))
+        Assert.NotEqual("", lMessage)
+        Assert.False(WADsBIXDoc.isBIXMLSubTree("<a><b></a>"))
+        Assert.False(WADsBIXDoc.isBIXMLSnippet("<a><b></a>"))
 
         Dim lFragment As XmlDocument = WADsBIXDoc.MakeBIXMLFragmentRootXMLDocument("<bi:item name='A'/><jsp:include page='p'/>")
         Assert.Equal("fragment", lFragment.DocumentElement.LocalName)
@@ -94,6 +99,11 @@ Public Class TemplateXmlTests
         Assert.Same(lCopy.ChildNodes(1).ChildNodes(1), lCorresponding)
 
         Assert.Equal("bi:item[1|1|@id='AI_1']/bi:param[2|2|@name='B']/bi:param[2|2|@name='C']", WADsBIXDoc.WADTagLocation.GetTagLocation(lNode))
+        Assert.Equal("bi:item[1|1|@id='AI_1']/bi:param[2|2|@id='B']/bi:param[2|2|@id='C']", WADsBIXDoc.WADTagLocation.GetTagLocation(lNode.CreateNavigator()))
+        Assert.EndsWith("/bi:param[[name='C'][1]", WADsBIXDoc.getParamXPath(lNode))
+
+        Dim lCommand As XmlElement = BIElement("<bi:command type='SET_ITEM_PARAMETERS'><bi:cmd_item_parameters><bi:param name='P'/></bi:cmd_item_parameters></bi:command>")
+        Assert.Same(lCommand, WADsBIXDoc.GetBIContextElement(lCommand.SelectSingleNode("*/*"), True))
     End Sub
 
     <Fact>

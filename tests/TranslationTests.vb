@@ -22,6 +22,8 @@ Public Class TranslationTests
     Public Sub TranslateDirectoryWritesTheTemplatesWithTexts()
         Dim lSrc As String = NewDir()
         Dim lTarget As String = NewDir()
+        Dim lSrc2 As String = NewDir()
+        Dim lTarget2 As String = NewDir()
         WriteTemplate(lSrc, "a.htm", "<p><bi:text REPORTNAME='ZWAD_TEXTS' KEY='001'>Overview</bi:text></p>")
         WriteTemplate(lSrc, Path.Combine("sub", "b.htm"), "<p><bi:text MSGCLASS='ZWAD' MSGID='001' type='MESSAGE'>Missing</bi:text></p>")
         WriteTemplate(lSrc, "c.htm", "<p>no texts</p>")
@@ -30,6 +32,8 @@ Public Class TranslationTests
         Try
             Dim lTask As New WADR3TextMergeTask("")
             lTask.TranslateDirectory(lSrc, New String() {"*.htm"}, lTarget)
+            WriteTemplate(lSrc2, "e.htm", "<p><bi:text REPORTNAME='ZWAD_TEXTS' KEY='001'>Overview</bi:text></p>")
+            lTask.TranslateDirectory(lSrc2, New String() {"*.htm"}, lTarget2)
         Finally
             CommunicationFactory.Disconnect()
         End Try
@@ -37,6 +41,7 @@ Public Class TranslationTests
         Assert.Contains("<p>Item &amp;1 not found</p>", File.ReadAllText(Path.Combine(lTarget, "sub", "b.htm")))
         Assert.False(File.Exists(Path.Combine(lTarget, "c.htm")))
         Assert.False(File.Exists(Path.Combine(lTarget, "d.htm")))
+        Assert.Equal(New String() {Path.Combine(lTarget2, "e.htm")}, Directory.GetFiles(lTarget2, "*", SearchOption.AllDirectories))
     End Sub
 
     <Fact>
@@ -45,8 +50,7 @@ Public Class TranslationTests
             "<p><bi:text ABAPREPORTNAME='' REPORTNAME='ZWAD_TEXTS' REPORTKEY='001'>r</bi:text></p>" &
             "<p><bi:text MSGCLASS='ZWAD' msgno='001' type='MESSAGE'>s</bi:text></p>" &
             "<p><bi:text MSGCLASS='ZWAD' MSGID='001' type='MESSAGELONG'>l</bi:text></p>" &
-            "<p><bi:text REPORTNAME='ZWAD_TEXTS'>no key</bi:text></p>" &
-            "<p><bi:text REPORTNAME='ZWAD_TEXTS' KEY='999'>unknown</bi:text></p>")
+            "<p><bi:text REPORTNAME='ZWAD_TEXTS'>no key</bi:text> / <bi:text REPORTNAME='ZWAD_TEXTS' KEY='999'>unknown</bi:text></p>")
         CommunicationFactory.Connect(DataFN("backend.xml"))
         Try
             Dim lTask As New WADR3TextMergeTask("")
@@ -54,7 +58,7 @@ Public Class TranslationTests
         Finally
             CommunicationFactory.Disconnect()
         End Try
-        Assert.Contains("<p>Sales overview</p><p>Item &amp;1 not found</p><p>The item &amp;1 is not in the template.</p><p>no key</p><p>unknown</p>", File.ReadAllText(lFN).Replace(vbLf, "").Replace("  ", ""))
+        Assert.Contains("<p>Sales overview</p><p>Item &amp;1 not found</p><p>The item &amp;1 is not in the template.</p><p>no key / unknown</p>", File.ReadAllText(lFN).Replace(vbLf, "").Replace("  ", ""))
     End Sub
 
 End Class

@@ -92,7 +92,7 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
 
         ''' <summary>
         ''' Follows iXPath step by step ("/" outside predicates). A step that selects nothing is
-        ''' created: "@a" as an attribute, "p:e[@a='1' and @b='2']" as an element of p's namespace
+        ''' created: "@a" as an attribute, "p:e[@a='1' and @b="2"]" as an element of p's namespace
         ''' with those attributes.
         ''' </summary>
         Private Shared Function SelectCreating(ByVal iNode As XmlNode, ByVal iNSMgr As XmlNamespaceManager, ByVal iXPath As String) As XmlNode
@@ -105,8 +105,8 @@ Namespace Global.com.sap.bi.et.common.BExXMLServices
                     Dim lName As Match = Regex.Match(lStep, "^(?:([^:\[]+):)?([^\[]+)")
                     Dim lPrefix As String = lName.Groups(1).Value
                     Dim lElement As XmlElement = lNode.OwnerDocument.CreateElement(lPrefix, lName.Groups(2).Value, iNSMgr.LookupNamespace(lPrefix))
-                    For Each lAttribute As Match In Regex.Matches(lStep, "@([\w.-]+)\s*=\s*'([^']*)'")
-                        lElement.SetAttribute(lAttribute.Groups(1).Value, lAttribute.Groups(2).Value)
+                    For Each lAttribute As Match In Regex.Matches(lStep, "@([\w.-]+)\s*=\s*(['""])(.*?)\2")
+                        lElement.SetAttribute(lAttribute.Groups(1).Value, lAttribute.Groups(3).Value)
                     Next
                     lNext = lNode.AppendChild(lElement)
                 End If
