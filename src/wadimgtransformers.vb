@@ -240,10 +240,10 @@ Public Class WADImgTransformers
         End Sub
 
         Public Sub New(ByVal iCopyFrom As BExImgStyle, ByVal iKey As String)
-            SetKey(iKey)
-            ' CopyFrom runs after SetKey and overwrites mKey, so the copy ends up with iCopyFrom's
-            ' key.
+            ' A non-empty iKey replaces the key that CopyFrom takes over; with "" the copy keeps
+            ' iCopyFrom's key.
             CopyFrom(iCopyFrom)
+            If iKey <> String.Empty Then SetKey(iKey)
         End Sub
 
         Private Sub SetKey(ByVal iKey As String)
@@ -769,8 +769,10 @@ Public Class WADImgTransformers
         Dim w As Integer = iImgSettings.Size.Width
         Dim h As Integer = iImgSettings.Size.Height
 
-        ' First: Show custom background image on whole canvas
-        If iImgSettings.fStyle.BGImage IsNot Nothing Then
+        ' First: Show custom background image on whole canvas; a dynamic one takes its place
+        If iImgSettings.DynamicBGImage IsNot Nothing Then
+            grf.DrawImage(iImgSettings.DynamicBGImage.Image, 0, 0, w + 100, h + 100)
+        ElseIf iImgSettings.fStyle.BGImage IsNot Nothing Then
             ' Covers the whole canvas from 0,0, and the extra 100 pixels in each direction are
             ' clipped at the edges.
             grf.DrawImage(iImgSettings.fStyle.BGImage.Image, 0, 0, w + 100, h + 100)

@@ -30,12 +30,12 @@ Public Class PreviewTests
         Assert.Equal(New Size(300, 150), ImageSize(lURL))
     End Sub
 
-    ''' <summary>The designer's preview of one placeholder: its src, or "" when none was made.</summary>
+    ''' <summary>The designer's preview of the last placeholder: its src, or "" when none was made.</summary>
     Private Shared Function DesignerSrc(ByVal iPlaceholder As String) As String
         Dim lDoc As New XmlDocument
         lDoc.LoadXml("<html xmlns='http://www.w3.org/1999/xhtml'><body>" & iPlaceholder & "</body></html>")
         WADPreviewImageGeneration.SetLayoutImages(lDoc)
-        Return CType(lDoc.SelectSingleNode("//h:img", cNS), XmlElement).GetAttribute("src")
+        Return CType(lDoc.SelectSingleNode("(//h:img)[last()]", cNS), XmlElement).GetAttribute("src")
     End Function
 
     <Fact>
@@ -46,22 +46,29 @@ Public Class PreviewTests
         Assert.Equal(New Size(50, 1), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' width='50' height='0'/>")))
         Assert.Equal(New Size(420, 70), ImageSize(DesignerSrc("<div id='P1_WRAPPER' width='420'><img id='P1' SAPBWTEMP='REPL' type='ITEM' fixwidth='100%' fixheight='70'/></div>")))
         Assert.Equal("", DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='5001' height='10'/>"))
+        Using lFramed As New Bitmap(New Uri(DesignerSrc("<img SAPBWTEMP='REPL' type='IFRAME' src='frame.gif' width='100' height='60'/><img SAPBWTEMP='REPL' type='ITEM' src='frame.gif' width='100' height='60'/>")).LocalPath)
+            Assert.Equal(Color.Black.ToArgb(), lFramed.GetPixel(0, 40).ToArgb())
+        End Using
 
         Dim lKey As String = WADDynamicImageCache.GenerateKey()
         Using lRed As New Bitmap(40, 40)
             Graphics.FromImage(lRed).Clear(Color.Red)
             WADDynamicImageCache.StoreImage(lKey, lRed)
-            Using lImage As New Bitmap(New Uri(DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='100' height='60' dynbgimagekey='" & lKey & "'/>")).LocalPath)
+            Dim lDynamic As String = "<img SAPBWTEMP='REPL' type='ITEM' width='100' height='60' dynbgimagekey='" & lKey & "'/>"
+            Using lImage As New Bitmap(New Uri(DesignerSrc(lDynamic)).LocalPath)
                 Assert.Equal(Color.Red.ToArgb(), lImage.GetPixel(10, 30).ToArgb())
             End Using
-        End Using
 
-        CommunicationFactory.Connect(DataFN("backend_sp8.xml"))
-        Try
-            Assert.Equal(New Size(5001, 10), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='5001' height='10'/>")))
-        Finally
-            CommunicationFactory.Disconnect()
-        End Try
+            CommunicationFactory.Connect(DataFN("backend_sp8.xml"))
+            Try
+                Assert.Equal(New Size(5001, 10), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='5001' height='10'/>")))
+                Using lImage As New Bitmap(New Uri(DesignerSrc(lDynamic)).LocalPath)
+                    Assert.Equal(Color.Red.ToArgb(), lImage.GetPixel(10, 30).ToArgb())
+                End Using
+            Finally
+                CommunicationFactory.Disconnect()
+            End Try
+        End Using
     End Sub
 
     <Fact>
