@@ -448,7 +448,7 @@ Public Class WADsBIXDoc
         Else
             If (iParamNode.GetAttribute("value") <> String.Empty) Then
                 If (lMatchingNode.GetAttribute("value") <> iParamNode.GetAttribute("value")) Then
-                    Log.Push(Log.Level.TRACE_IMPORTANT, "$ overwriting value: " & vbNewLine & iParamNode.OuterXml & " with value of " & vbNewLine & iParamNode.OuterXml, Nothing)
+                    Log.Push(Log.Level.TRACE_IMPORTANT, "$ overwriting value: " & vbNewLine & lMatchingNode.OuterXml & " with value of " & vbNewLine & iParamNode.OuterXml, Nothing)
                     lMatchingNode.SetAttribute("value", iParamNode.GetAttribute("value"))
                 End If
             End If
@@ -774,8 +774,8 @@ Public Class WADsBIXDoc
     End Function
 
     ''' <summary>
-    ''' Counts preceding element siblings with the same qualified name and the same name attribute.
-    ''' None gives "", one gives "1", two give "2".
+    ''' The position among the element siblings with the same qualified name and the same name
+    ''' attribute: "" when none precedes, "2" when one does, "3" when two do.
     ''' </summary>
     Private Shared Function countPrecedingSiblings(ByVal iElement As XmlElement, ByVal iNameAttributeValue As String) As String
         'CountPrecedingSiblingWithName
@@ -789,7 +789,7 @@ Public Class WADsBIXDoc
             End If
         End While
         If len >= 0 Then
-            Return (len + 1).ToString
+            Return (len + 2).ToString
         End If
         Return ""
     End Function
@@ -811,7 +811,7 @@ Public Class WADsBIXDoc
         Dim lIndex As String
         Dim lSibling As String
 
-        lXPATH = iXMLNode.Name & "["
+        lXPATH = iXMLNode.Name
         Dim name As String = iXMLNode.Name
         Dim llnamelen As Integer = name.Length
         If iXMLNode.HasAttribute("name") Then
@@ -828,13 +828,13 @@ Public Class WADsBIXDoc
         If llocval <> String.Empty OrElse lIndex <> String.Empty Then
             lXPATH &= "["
             If llocval <> String.Empty Then
-                lXPATH &= "name='" & llocval & "'"
+                lXPATH &= "@name='" & llocval & "'"
             End If
             If llocval <> String.Empty AndAlso lIndex <> String.Empty Then
                 lXPATH &= " and "
             End If
             If lIndex <> String.Empty Then
-                lXPATH &= "index='" & lIndex & "'"
+                lXPATH &= "@index='" & lIndex & "'"
             End If
             lXPATH &= "]"
         End If
@@ -1271,14 +1271,13 @@ Public Class WADsBIXDoc
             End Select
             iPrefix = "DP"
         Else
-            If PubSettings.AppSettings.ShortNameProposals Then
-                ' iPrefix must not be Nothing here, since Hashtable.ContainsKey throws on a null
-                ' key. Without short-name proposals, a Nothing prefix fails at Length below.
+            ' An omitted or empty prefix gets no short name and becomes "ITEM" below.
+            If PubSettings.AppSettings.ShortNameProposals AndAlso iPrefix <> String.Empty Then
                 iPrefix = GetShortNameProposal(iPrefix)
             End If
         End If
 
-        If iPrefix.Length <= 0 Then
+        If iPrefix = String.Empty Then
             iPrefix = "ITEM"
         End If
         ' A 40-character prefix keeps its first 27 characters, so the first proposal is 29
@@ -1548,8 +1547,11 @@ Public Class WADsBIXDoc
                     Dim lMovedDPnode As XmlNode = lActiveNode.CloneNode(True)
                     Dim liNodes As XmlNodeList = lMovedDPnode.ChildNodes
                     Dim lItem As XmlNode
+                    lDPnodes = New XmlNode() {}
+                    lindex = 0
                     For Each lItem In liNodes
                         If Not WADsBIXDoc.isParamNode(lItem) Then
+                            ReDim Preserve lDPnodes(lindex)
                             lDPnodes.SetValue(lItem, lindex)
                             lindex = lindex + 1
                         End If
@@ -1563,7 +1565,15 @@ Public Class WADsBIXDoc
                     iBodyNode.InsertAfter(lMovedDPnode, lRightSideItem)
                     Dim ldone As Boolean = False
                     Do
-                        ' copy over all of them
+                        ' copy over all of them, one at a time, to where the DP stands
+                        ldone = True
+                        For Each lItem In lActiveNode.ChildNodes
+                            If Not WADsBIXDoc.isParamNode(lItem) Then
+                                lActiveNode.ParentNode.InsertBefore(lItem, lActiveNode)
+                                ldone = False
+                                Exit For
+                            End If
+                        Next lItem
                     Loop Until ldone
                     ' remove from the other part of DP
                     BExXMLShared.StripNode(lActiveNode)

@@ -31,14 +31,15 @@ Public Class WADBITEXT
             lXMLDoc.LoadFileFN(iOldFN)
             ReplaceTexts(lXMLDoc.DocumentElement)
             lXMLDoc.Save(iNewFN)
+            Return True
         Catch lex As Exception
             Log.Debug.Assert(False, "TRANSLATE FAILED! ", "")
             Log.Debug.Exception("Translating file " & iOldFN & " Failed : ", lex)
             If iOldFN <> iNewFN Then
                 ' Runs only when loading, translating or saving failed, so the output ends up as
-                ' an untranslated copy of the input. When both paths are the same the input is
-                ' already in place and nothing is copied.
-                File.Copy(iOldFN, iNewFN)
+                ' an untranslated copy of the input, over any file already there. When both paths
+                ' are the same the input is already in place and nothing is copied.
+                File.Copy(iOldFN, iNewFN, True)
             End If
         End Try
     End Function

@@ -61,6 +61,7 @@ Public Class TemplateXmlTests
             Assert.Equal("AI_2", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "ANALYSIS_ITEM"))
             Assert.Equal("TFI_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "TEXT_FIELD_ITEM"))
             Assert.Equal("DP_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.DPName, "SELECTOR_DATA_PROVIDER"))
+            Assert.Equal("ITEM_1", WADsBIXDoc.GenerateInitialName(lDoc, WADsBIXDoc.EnumNameType.ItemName))
 
             Assert.True(WADsBIXDoc.IsUniqueName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "AI_1", lItem))
             Assert.False(WADsBIXDoc.IsUniqueName(lDoc, WADsBIXDoc.EnumNameType.ItemName, "AI_1"))
@@ -100,7 +101,7 @@ Public Class TemplateXmlTests
 
         Assert.Equal("bi:item[1|1|@id='AI_1']/bi:param[2|2|@name='B']/bi:param[2|2|@name='C']", WADsBIXDoc.WADTagLocation.GetTagLocation(lNode))
         Assert.Equal("bi:item[1|1|@id='AI_1']/bi:param[2|2|@id='B']/bi:param[2|2|@id='C']", WADsBIXDoc.WADTagLocation.GetTagLocation(lNode.CreateNavigator()))
-        Assert.EndsWith("/bi:param[[name='C'][1]", WADsBIXDoc.getParamXPath(lNode))
+        Assert.Same(lNode, lItem.ParentNode.SelectSingleNode(WADsBIXDoc.getParamXPath(lNode), cNS))
 
         Dim lCommand As XmlElement = BIElement("<bi:command type='SET_ITEM_PARAMETERS'><bi:cmd_item_parameters><bi:param name='P'/></bi:cmd_item_parameters></bi:command>")
         Assert.Same(lCommand, WADsBIXDoc.GetBIContextElement(lCommand.SelectSingleNode("*/*"), True))
@@ -127,6 +128,10 @@ Public Class TemplateXmlTests
         Assert.Equal("0Q_SALES", WADsBIXDoc.GetDPTechName(lDP, "none"))
         lDP.FirstChild.Attributes("value").Value = "OTHER"
         Assert.Equal("none", WADsBIXDoc.GetDPTechName(lDP, "none"))
+
+        Dim lTemplate As XmlElement = BIElement("<bi:template><bi:data_provider name='DP_1'><bi:param name='P'/><bi:item name='AI_1'/></bi:data_provider></bi:template>")
+        Assert.True(WADsBIXDoc.Simple.AlterDpNodePositionsIfNecessary(lTemplate.SelectSingleNode("*/bi:item", cNS)))
+        Assert.EndsWith("><bi:item name=""AI_1""><bi:data_provider name=""DP_1""><bi:param name=""P"" /></bi:data_provider></bi:item></bi:template>", lTemplate.OuterXml)
     End Sub
 
 End Class

@@ -42,6 +42,9 @@ Public Class TranslationTests
         Assert.False(File.Exists(Path.Combine(lTarget, "c.htm")))
         Assert.False(File.Exists(Path.Combine(lTarget, "d.htm")))
         Assert.Equal(New String() {Path.Combine(lTarget2, "e.htm")}, Directory.GetFiles(lTarget2, "*", SearchOption.AllDirectories))
+
+        WADBITEXT.DocumentTextReplace(Path.Combine(lSrc, "d.htm"), Path.Combine(lTarget, "a.htm"))
+        Assert.Equal("<p>not xml", File.ReadAllText(Path.Combine(lTarget, "a.htm")))
     End Sub
 
     <Fact>
