@@ -219,10 +219,10 @@ Public Class WADPreviewImageGeneration
         End If
         If lFixWidth = -2 Then
             Try
-                ' For "100%", the width is the parent's computed style width minus 2, so "402"
-                ' gives 400. A value that is not a plain integer lands in the empty Catch, and the
-                ' rendered width is kept.
-                lLayoutNodeWidth = Int32.Parse(CStr(CType(lImgEl.parentElement, mshtml.IHTMLElement2).currentStyle.width)) - 2
+                ' For "100%", the width is the parent's computed style width minus 2, so "402px"
+                ' or "402" gives 400. Any other unit lands in the empty Catch, and the rendered
+                ' width is kept.
+                lLayoutNodeWidth = Int32.Parse(CStr(CType(lImgEl.parentElement, mshtml.IHTMLElement2).currentStyle.width).Replace("px", "")) - 2
                 WADPreviewImageGeneration.setWidth(cImgEl, lLayoutNodeWidth)
             Catch ex As Exception
                 'do nothing
@@ -336,7 +336,7 @@ Public Class WADPreviewImageGeneration
             If ln.GetAttribute("fixheight") = "100%" Then
                 lWrapperId = ln.GetAttribute("id") & "_WRAPPER"
                 lParentWrapperNode = DirectCast(ln.SelectSingleNode("ancestor::h:div[@id='" & lWrapperId & "']", WAD.wadconst.BINamespaceManager.xmlnsmgr), XmlElement)
-                Log.Debug.Assert(ln IsNot Nothing, "found parent", "")
+                Log.Debug.Assert(lParentWrapperNode IsNot Nothing, "found parent", "")
                 Dim heightAttr As String
                 If lParentWrapperNode Is Nothing Then
                     heightAttr = "100%"   'cannot find parent wrapper, this shall not happen

@@ -83,7 +83,6 @@ Public Class WADImgTransformers
     ''' </summary>
     Private Shared sStringFormatLA As New StringFormat(StringFormatFlags.LineLimit)
     Private Shared sFontStyle As New FontStyle
-    Private Shared sCanvas As Bitmap
     ''' <summary>
     ''' Maps a cache key (target dir plus HashKey) to a generated file name for the lifetime of the
     ''' process.
@@ -269,9 +268,9 @@ Public Class WADImgTransformers
 
         ''' <summary>
         ''' The FGFonts and FGColors arrays are cloned shallowly, so Font objects are shared;
-        ''' brushes are also shared by reference. MinSize, MaxSize, IconImage, fPreviewImageYOffset,
-        ''' StretchPreview, fStretchPreviewImage and CornerIconDisplayMinSize are not copied and
-        ''' keep their defaults. Throws if the source FGFonts or FGColors is Nothing.
+        ''' brushes and the icon are also shared by reference. MinSize, MaxSize,
+        ''' fStretchPreviewImage and CornerIconDisplayMinSize are not copied and keep their
+        ''' defaults. Throws if the source FGFonts or FGColors is Nothing.
         ''' </summary>
         Public Sub CopyFrom(ByVal iCopyFrom As BExImgStyle)
             BackgroundColor = iCopyFrom.BackgroundColor
@@ -290,6 +289,9 @@ Public Class WADImgTransformers
             Texture = iCopyFrom.Texture
             TextsOff = iCopyFrom.TextsOff
             TopIcon = iCopyFrom.TopIcon
+            IconImage = iCopyFrom.IconImage
+            StretchPreview = iCopyFrom.StretchPreview
+            fPreviewImageYOffset = iCopyFrom.fPreviewImageYOffset
         End Sub
 
         ''' <summary>
@@ -444,13 +446,12 @@ Public Class WADImgTransformers
         End Sub
 
         ''' <summary>
-        ''' Only fTexts(0) and fTexts(1) enter the key, so settings that differ only in texts 2 to 5
-        ''' share a cache entry. Borderwidth and fTexts(0) are joined without a separator; for
-        ''' example, border 1 with text "2x" gives the same key text as border 12 with text "x".
+        ''' All six texts enter the key, each after a ";", so settings that differ in any text get
+        ''' their own cache entry.
         ''' </summary>
         Friend ReadOnly Property HashKey() As String
             Get
-                Return ";" + Size.ToString + ";" + fStyle.StringKey + ":" & fStyle.Special.ToString & ";" & fStyle.Borderwidth.ToString & fTexts(0) + ";" + fTexts(1) + ";" & mKeyBG
+                Return ";" + Size.ToString + ";" + fStyle.StringKey + ":" & fStyle.Special.ToString & ";" & fStyle.Borderwidth.ToString & ";" & String.Join(";", fTexts) + ";" & mKeyBG
             End Get
         End Property
 
@@ -550,10 +551,10 @@ Public Class WADImgTransformers
                 Dim h As Integer = iImgSettings.Size.Height
 
                 ' create a bitmap (with background color) with dimension w*h
-                sCanvas = New Bitmap(simg, New Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
-                sCanvas.Palette = simg.Palette
+                Dim l_Canvas As New Bitmap(simg, New Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
+                l_Canvas.Palette = simg.Palette
 
-                Dim grf As Graphics = Graphics.FromImage(sCanvas)
+                Dim grf As Graphics = Graphics.FromImage(l_Canvas)
                 ' With StretchPreview the fill is skipped, so the scaled template shows through.
                 If Not iImgSettings.fStyle.StretchPreview Then
                     If Not iImgSettings.fStyle.Texture Is Nothing Then
@@ -718,17 +719,18 @@ Public Class WADImgTransformers
                     End If
                 End If
                 ' The cache stores this counter-based file name, not the image itself.
-                sCNT += 1
-                Dim l_FinalImageFile As String = iImageFilePrefix + "genbmp" + sCNT.ToString() + ".png"
+                Dim l_FinalImageFile As String = iImageFilePrefix + "genbmp" + System.Threading.Interlocked.Increment(sCNT).ToString() + ".png"
                 If BExTrace.TrcApp.TraceVerbose AndAlso itracedir <> Nothing Then
                     appl.Log.Push("generating image " + l_FinalImageFile)
                     BExFileServices.CreatePath(BExFileServices.ExtractPath(itracedir + l_FinalImageFile))
-                    sCanvas.Save(BExFileServices.ResolveFilename(itracedir + l_FinalImageFile), Imaging.ImageFormat.Gif)
+                    l_Canvas.Save(BExFileServices.ResolveFilename(itracedir + l_FinalImageFile), Imaging.ImageFormat.Png)
                 End If
-                SyncLock sCanvas
+                SyncLock l_Canvas
 
-                    sCanvas.Save(iTargetDirFN + l_FinalImageFile, Imaging.ImageFormat.Png)
+                    l_Canvas.Save(iTargetDirFN + l_FinalImageFile, Imaging.ImageFormat.Png)
                 End SyncLock
+                grf.Dispose()
+                l_Canvas.Dispose()
                 ' Checked again because another caller may have added the same key while this
                 ' image was being drawn.
                 If Not sGenImages.ContainsKey(ImageKey) Then sGenImages.Add(ImageKey, l_FinalImageFile)
@@ -743,8 +745,8 @@ Public Class WADImgTransformers
 #Region "183 New"
     ''' <summary>
     ''' On Error Resume Next skips any failing statement and continues, so most errors do not reach
-    ''' MakeImage's Catch. Draw order: background, header, top icon, centred texture, texts, icons,
-    ''' and the border last, on top.
+    ''' MakeImage's Catch; a failed save does. Draw order: background, header, top icon, centred
+    ''' texture, texts, icons, and the border last, on top.
     ''' </summary>
     Private Shared Function MakeImageSP8(ByVal iTargetDirFN As String, ByVal iImageFilePrefix As String, ByVal iImgSettings As BExImgSettings, ByVal iInPlace As Boolean) As String
         On Error Resume Next
@@ -756,10 +758,10 @@ Public Class WADImgTransformers
         End If
 
 
-        sCanvas = New Bitmap(simg, New Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
-        sCanvas.Palette = simg.Palette
+        Dim l_Canvas As New Bitmap(simg, New Size(iImgSettings.Size.Width, iImgSettings.Size.Height))
+        l_Canvas.Palette = simg.Palette
 
-        Dim grf As Graphics = Graphics.FromImage(sCanvas)
+        Dim grf As Graphics = Graphics.FromImage(l_Canvas)
 
         Dim l_StrFmt As New StringFormat
         l_StrFmt.Alignment = StringAlignment.Near
@@ -924,9 +926,10 @@ Public Class WADImgTransformers
         If iImgSettings.fStyle.Borderwidth > 0 Then
             Dim l_Pen As New Pen(iImgSettings.fStyle.BorderColor, iImgSettings.fStyle.Borderwidth)
             grf.DrawRectangle(l_Pen, New Rectangle(l_Border \ 2, l_Border \ 2, w - l_Border, h - l_Border))
+            l_Pen.Dispose()
         End If
 
-        sCNT += 1
+        Dim l_Cnt As Integer = System.Threading.Interlocked.Increment(sCNT)
 
         Dim l_FinalImageFile As String
 
@@ -936,17 +939,21 @@ Public Class WADImgTransformers
         If iInPlace Then
             l_FinalImageFile = iTargetDirFN
         Else
-            l_FinalImageFile = iTargetDirFN + iImageFilePrefix + "genbmp" + sCNT.ToString() + ".png"
+            l_FinalImageFile = iTargetDirFN + iImageFilePrefix + "genbmp" + l_Cnt.ToString() + ".png"
         End If
 
-        SyncLock sCanvas
+        ' A failed save goes to MakeImage's Catch, so no name of an unwritten file is returned.
+        On Error GoTo 0
+        SyncLock l_Canvas
 
-            sCanvas.Save(l_FinalImageFile, Imaging.ImageFormat.Png)
+            l_Canvas.Save(l_FinalImageFile, Imaging.ImageFormat.Png)
 
         End SyncLock
+        On Error Resume Next
+        grf.Dispose()
+        l_Canvas.Dispose()
 
         Return l_FinalImageFile.Substring(l_FinalImageFile.LastIndexOf(iImageFilePrefix))
-        sCanvas.Dispose()
     End Function
 
 #End Region

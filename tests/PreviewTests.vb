@@ -46,6 +46,7 @@ Public Class PreviewTests
         Assert.Equal(New Size(50, 1), ImageSize(DesignerSrc("<img SAPBWTEMP='REPL' width='50' height='0'/>")))
         Assert.Equal(New Size(420, 70), ImageSize(DesignerSrc("<div id='P1_WRAPPER' width='420'><img id='P1' SAPBWTEMP='REPL' type='ITEM' fixwidth='100%' fixheight='70'/></div>")))
         Assert.Equal("", DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='5001' height='10'/>"))
+        Assert.NotEqual(DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='90' height='50' text0='A' text2='x'/>"), DesignerSrc("<img SAPBWTEMP='REPL' type='ITEM' width='90' height='50' text0='A' text2='y'/>"))
         Using lFramed As New Bitmap(New Uri(DesignerSrc("<img SAPBWTEMP='REPL' type='IFRAME' src='frame.gif' width='100' height='60'/><img SAPBWTEMP='REPL' type='ITEM' src='frame.gif' width='100' height='60'/>")).LocalPath)
             Assert.Equal(Color.Black.ToArgb(), lFramed.GetPixel(0, 40).ToArgb())
         End Using
@@ -84,6 +85,15 @@ Public Class PreviewTests
         Assert.False(WADPreviewImageGeneration.MakeLayoutImage(lImg))
         Assert.True(WADPreviewImageGeneration.MakeLayoutImage(lImg, True))
 
+        Dim lWide As New mshtml.HTMLImgElement
+        lWide.Parent = New mshtml.HTMLDivElement
+        lWide.Parent.style.width = "402px"
+        lWide.height = 80
+        lWide.setAttribute("fixwidth", "100%")
+        lWide.setAttribute("src", "file:///tmp/nowhere/chart_prev.gif")
+        Assert.True(WADPreviewImageGeneration.MakeLayoutImage(lWide))
+        Assert.Equal(New Size(400, 80), ImageSize(CStr(lWide.getAttribute("src"))))
+
         Dim lDiv As New mshtml.HTMLDivElement
         lDiv.ClientSize = New Size(120, 60)
         lDiv.setAttribute("src", "file:///tmp/nowhere/chart_prev.gif")
@@ -94,6 +104,15 @@ Public Class PreviewTests
         Assert.True(WADPreviewImageGeneration.MakeLayoutImage(lDiv))
         Dim lURL As String = lDiv.style.backgroundImage
         Assert.Equal(New Size(120, 60), ImageSize(lURL.Substring(4, lURL.Length - 5)))
+
+        CommunicationFactory.Connect(DataFN("backend_sp8.xml"))
+        Try
+            lDiv.style.backgroundImage = "url(file://" & Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"), "gen_prev_lost.png") & ")"
+            Assert.True(WADPreviewImageGeneration.MakeLayoutImage(lDiv, True, True))
+            Assert.DoesNotContain("gen_prev_lost.png", lDiv.style.backgroundImage)
+        Finally
+            CommunicationFactory.Disconnect()
+        End Try
     End Sub
 
 End Class
