@@ -69,10 +69,10 @@ Public Class WADPreviewImageGeneration
                 sDefaultBackgroundForAllItems = New Bitmap(String.Concat(WAD.WADconst.WADDirectories.WADMDLANGMIME_FN, "STDIMG\default_bg_item.gif"))
             Catch ex1 As Exception
                 Log.Debug.Exception("$NAY: Resource not found " & WAD.WADconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\default_bg_item.gif", ex1)
-                sDefaultBackgroundForAllItems = New Bitmap(DirectCast(sbmpUnknown, Image)) 'definitely a safe cast
+                sDefaultBackgroundForAllItems = New Bitmap(sbmpUnknown)
             End Try
         Else
-            sDefaultBackgroundForAllItems = New Bitmap(DirectCast(sbmpUnknown, Image))  'definitely a safe cast
+            sDefaultBackgroundForAllItems = New Bitmap(sbmpUnknown)
         End If
 
         ' If loading fails, sGradeVertical is left as it was and nothing replaces it.
@@ -81,7 +81,7 @@ Public Class WADPreviewImageGeneration
         Catch ex1 As Exception
             Log.Debug.Exception("$NAY: Resource not found " & WAD.WADconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\gradevertical.bmp", ex1)
         End Try
-        sImgStyleText = New WADImgTransformers.BExImgStyle(DirectCast(Nothing, String))
+        sImgStyleText = New WADImgTransformers.BExImgStyle(Nothing)
         sImgStyleText.FGFonts = New Font() {WADImgTransformers.cItemFont0, WADImgTransformers.cItemFont1, _
                                             WADImgTransformers.cItemFont2, WADImgTransformers.cItemFont3}
         sImgStyleText.BackgroundColor = WADImgTransformers.cColorBackground
@@ -236,7 +236,7 @@ Public Class WADPreviewImageGeneration
         ' This check comes after the fix sizes are applied but before owidth/oheight are stored. A
         ' DIV without SAPBWPACK may therefore be resized, yet it is never recorded, so every later
         ' call takes the full path again. MSHTML reports an absent attribute as DBNull.
-        If CStr(lImgEl.tagName) = "DIV" Then
+        If lImgEl.tagName = "DIV" Then
             If lImgEl.getAttribute("SAPBWPACK") Is DBNull.Value Then
                 '' do not make a preview of a DIV!!!!
                 Return True

@@ -409,7 +409,7 @@ Public Class WADsMessages
             counter += 1
         Next
 
-        AddMessages = CInt(counter)
+        AddMessages = counter
     End Function
 
     ''' <summary>

@@ -626,7 +626,7 @@ Public Class WADImgTransformers
                     End If
                 End If
 
-                If ((CType(iImgSettings.fStyle.Special, BExImgStyle.EnumImageGenEffect) And BExImgStyle.EnumImageGenEffect.Sample) <> 0) Then
+                If ((iImgSettings.fStyle.Special And BExImgStyle.EnumImageGenEffect.Sample) <> 0) Then
                     grf.DrawString("Sample", sSampleFont, Brushes.Orange, New RectangleF(l_Border, l_Border, w - l_Border, h - l_Border), l_StrFmt)
                 End If
 
@@ -656,7 +656,7 @@ Public Class WADImgTransformers
                             Dim vert_TextSize As SizeF = grf.MeasureString(l_Text, vert_font)
                             ' NoTextClip uses a format without LineLimit, so partly visible lines
                             ' are still drawn.
-                            If (CType(iImgSettings.fStyle.Special, BExImgStyle.EnumImageGenEffect) And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
+                            If (iImgSettings.fStyle.Special And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
                                 grf.DrawString(l_Text, vert_font, New SolidBrush(vert_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset, vert_offs + l_Border, Math.Min(vert_TextSize.Width, w - l_Border), Math.Min(vert_TextSize.Height, h - l_Border)), l_StrFmt)
                             Else
                                 grf.DrawString(l_Text, vert_font, New SolidBrush(vert_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset, vert_offs + l_Border, Math.Min(vert_TextSize.Width, w - l_Border), Math.Min(vert_TextSize.Height, h - l_Border)), sStringFormatLA)
@@ -701,7 +701,7 @@ Public Class WADImgTransformers
                             End If
 
 
-                            If (CType(iImgSettings.fStyle.Special, BExImgStyle.EnumImageGenEffect) And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
+                            If (iImgSettings.fStyle.Special And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
                                 grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_offs, Width_Correction + horz_Height_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), l_StrFmt)
                             Else
                                 grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_offs, Width_Correction + horz_Height_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), sStringFormatLA)
@@ -753,7 +753,7 @@ Public Class WADImgTransformers
 
         Dim l_WithinTNT As Boolean = iImgSettings.withinTNT
 
-        If CLng(iImgSettings.Size.Width) > 20000 OrElse CLng(iImgSettings.Size.Height) > 20000 Then
+        If iImgSettings.Size.Width > 20000 OrElse iImgSettings.Size.Height > 20000 Then
             Return Nothing
         End If
 
@@ -847,7 +847,7 @@ Public Class WADImgTransformers
                     If vert_index < iImgSettings.fStyle.FGColors.Length Then vert_color = iImgSettings.fStyle.FGColors(vert_index)
 
                     Dim vert_TextSize As SizeF = grf.MeasureString(l_Text, vert_font)
-                    If (CType(iImgSettings.fStyle.Special, BExImgStyle.EnumImageGenEffect) And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
+                    If (iImgSettings.fStyle.Special And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
                         grf.DrawString(l_Text, vert_font, New SolidBrush(vert_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset, vert_offs + l_Border, Math.Min(vert_TextSize.Width, w - l_Border), Math.Min(vert_TextSize.Height, h - l_Border)), l_StrFmt)
                     Else
                         grf.DrawString(l_Text, vert_font, New SolidBrush(vert_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset, vert_offs + l_Border, Math.Min(vert_TextSize.Width, w - l_Border), Math.Min(vert_TextSize.Height, h - l_Border)), sStringFormatLA)
@@ -890,7 +890,7 @@ Public Class WADImgTransformers
                     End If
 
 
-                    If (CType(iImgSettings.fStyle.Special, BExImgStyle.EnumImageGenEffect) And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
+                    If (iImgSettings.fStyle.Special And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
                         grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_Widht_offs, Width_Correction + horz_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), l_StrFmt)
                     Else
                         grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_Widht_offs, Width_Correction + horz_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), sStringFormatLA)
