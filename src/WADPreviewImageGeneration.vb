@@ -140,7 +140,6 @@ Public Class WADPreviewImageGeneration
     '' it is fix to the size of the HTML-replacing enclosing DIV itself
     Public Shared Function MakeLayoutImage(ByVal cImgEl As mshtml.IHTMLElement, Optional ByVal iForced As Boolean = False, Optional ByVal lInplace As Boolean = False) As Boolean
 
-        Dim lImgEl As mshtml.IHTMLElement = cImgEl
         Dim lLayoutNodeWidth As Integer = getWidth(cImgEl)
         Dim lLayoutNodeHeight As Integer = getHeight(cImgEl)
         Dim lCurrentWidthStyle As String
@@ -150,12 +149,12 @@ Public Class WADPreviewImageGeneration
         Dim lFixHeight As Integer
 
         Try
-            lCurrentWidthStyle = CStr(lImgEl.style.width)
+            lCurrentWidthStyle = CStr(cImgEl.style.width)
         Catch ex As Exception
             lCurrentWidthStyle = "-1"
         End Try
         Try
-            lCurrentHeightStyle = CStr(lImgEl.style.height)
+            lCurrentHeightStyle = CStr(cImgEl.style.height)
         Catch ex As Exception
             lCurrentHeightStyle = "-1"
         End Try
@@ -167,13 +166,13 @@ Public Class WADPreviewImageGeneration
             ' rendered size and iForced is False, the method returns False and keeps the current
             ' image. With verbose tracing it still returns False, but only if the file behind src
             ' has exactly those dimensions or cannot be read.
-            Dim lLNW As String = CStr(lImgEl.getAttribute("owidth"))
-            Dim lLNH As String = CStr(lImgEl.getAttribute("oheight"))
+            Dim lLNW As String = CStr(cImgEl.getAttribute("owidth"))
+            Dim lLNH As String = CStr(cImgEl.getAttribute("oheight"))
             '' size of canvas has not changed: the image is only recreated if forced or if the existing image does not match
             If Not iForced AndAlso Int32.Parse(lLNH) = lLayoutNodeHeight AndAlso Int32.Parse(lLNW) = lLayoutNodeWidth Then
                 '' double check whether image exists and the sizes do not match - otherwise there is no reason to recreate image
                 If BExTrace.TrcApp.TraceVerbose Then
-                    Dim lAttr As String = CStr(lImgEl.getAttribute("src"))
+                    Dim lAttr As String = CStr(cImgEl.getAttribute("src"))
                     Try
                         If lAttr.ToLower().StartsWith("file:///") Then
                             lAttr = lAttr.Substring("file:///".Length)
@@ -207,8 +206,8 @@ Public Class WADPreviewImageGeneration
         lFixHeight = -1
         ' These return -1 for a missing or non-numeric attribute, -2 for exactly "100%", and
         ' otherwise the parsed number.
-        lFixWidth = WADPreviewImageGeneration.getFixValue("fixwidth", lImgEl)
-        lFixHeight = WADPreviewImageGeneration.getFixValue("fixheight", lImgEl)
+        lFixWidth = WADPreviewImageGeneration.getFixValue("fixwidth", cImgEl)
+        lFixHeight = WADPreviewImageGeneration.getFixValue("fixheight", cImgEl)
 
         'if lFixHeight = 0 or -1 the style property height will be respected
         If lFixHeight <> -2 AndAlso lFixHeight > 0 Then
@@ -222,7 +221,7 @@ Public Class WADPreviewImageGeneration
                 ' For "100%", the width is the parent's computed style width minus 2, so "402px"
                 ' or "402" gives 400. Any other unit lands in the empty Catch, and the rendered
                 ' width is kept.
-                lLayoutNodeWidth = Int32.Parse(CStr(CType(lImgEl.parentElement, mshtml.IHTMLElement2).currentStyle.width).Replace("px", "")) - 2
+                lLayoutNodeWidth = Int32.Parse(CStr(CType(cImgEl.parentElement, mshtml.IHTMLElement2).currentStyle.width).Replace("px", "")) - 2
                 WADPreviewImageGeneration.setWidth(cImgEl, lLayoutNodeWidth)
             Catch ex As Exception
                 'do nothing
@@ -236,8 +235,8 @@ Public Class WADPreviewImageGeneration
         ' This check comes after the fix sizes are applied but before owidth/oheight are stored. A
         ' DIV without SAPBWPACK may therefore be resized, yet it is never recorded, so every later
         ' call takes the full path again. MSHTML reports an absent attribute as DBNull.
-        If lImgEl.tagName = "DIV" Then
-            If lImgEl.getAttribute("SAPBWPACK") Is DBNull.Value Then
+        If cImgEl.tagName = "DIV" Then
+            If cImgEl.getAttribute("SAPBWPACK") Is DBNull.Value Then
                 '' do not make a preview of a DIV!!!!
                 Return True
             End If
@@ -246,35 +245,35 @@ Public Class WADPreviewImageGeneration
         ' width and height are written before the image is generated because, for an img,
         ' extractSize reads the size back from these properties. owidth/oheight are what the
         ' unchanged-size check compares against on the next call.
-        lImgEl.setAttribute("owidth", lLayoutNodeWidth.ToString(), 1)
-        lImgEl.setAttribute("oheight", lLayoutNodeHeight.ToString(), 1)
-        lImgEl.setAttribute("width", lLayoutNodeWidth.ToString(), 1)
-        lImgEl.setAttribute("height", lLayoutNodeHeight.ToString(), 1)
+        cImgEl.setAttribute("owidth", lLayoutNodeWidth.ToString(), 1)
+        cImgEl.setAttribute("oheight", lLayoutNodeHeight.ToString(), 1)
+        cImgEl.setAttribute("width", lLayoutNodeWidth.ToString(), 1)
+        cImgEl.setAttribute("height", lLayoutNodeHeight.ToString(), 1)
         ' iwidth/iheight keep the inline style strings read before any resize, such as "120px", or
         ' "-1" if reading failed. extractOriginalSize turns them back into numbers.
-        lImgEl.setAttribute("iwidth", lCurrentWidthStyle, 1)
-        lImgEl.setAttribute("iheight", lCurrentHeightStyle, 1)
+        cImgEl.setAttribute("iwidth", lCurrentWidthStyle, 1)
+        cImgEl.setAttribute("iheight", lCurrentHeightStyle, 1)
 
         ' A missing type attribute defaults to ITEM here, while the XmlElement overload treats a
         ' missing type as empty and uses MakeImgElse. Only the ITEM branch passes lInplace on.
-        Dim lImgElType As String = WADPreviewImageGeneration.GetAttrSafe(lImgEl, "type", cDIVIMGTYPE_ITEM)
+        Dim lImgElType As String = WADPreviewImageGeneration.GetAttrSafe(cImgEl, "type", cDIVIMGTYPE_ITEM)
         If lImgElType = cDIVIMGTYPE_IFRAME Then
-            WADPreviewImageGeneration.MakeImgIFRAME(lImgEl, Nothing)
+            WADPreviewImageGeneration.MakeImgIFRAME(cImgEl, Nothing)
         ElseIf lImgElType = cDIVIMGTYPE_TEXT Then
-            WADPreviewImageGeneration.MakeImgTEXT(lImgEl, Nothing)
+            WADPreviewImageGeneration.MakeImgTEXT(cImgEl, Nothing)
         ElseIf lImgElType = cDIVIMGTYPE_ITEM Then
             'ticket 8068: trace images should not be generated inside h2i export as  
             'the layout would move/change due the extra trace images inplace (in div)
-            WADPreviewImageGeneration.MakeImgITEMDP(lImgEl, Nothing, lInplace)
+            WADPreviewImageGeneration.MakeImgITEMDP(cImgEl, Nothing, lInplace)
             'following is obsolete
         ElseIf lImgElType = cDIVIMGTYPE_DATA_PROVIDER Then
-            WADPreviewImageGeneration.MakeImgITEMDP(lImgEl, Nothing)
+            WADPreviewImageGeneration.MakeImgITEMDP(cImgEl, Nothing)
         ElseIf lImgElType = Nothing Then
             ' In VB, comparing a String with Nothing is also true for "", so a type attribute that
             ' is present but empty lands here.
-            WADPreviewImageGeneration.MakeImgElse(lImgEl, Nothing)
+            WADPreviewImageGeneration.MakeImgElse(cImgEl, Nothing)
         Else
-            WADPreviewImageGeneration.MakeImgElse(lImgEl, Nothing)
+            WADPreviewImageGeneration.MakeImgElse(cImgEl, Nothing)
         End If
         Return True
     End Function
@@ -501,7 +500,6 @@ Public Class WADPreviewImageGeneration
         lImgSettings.fStyle.BGImage = Nothing
         lImgSettings.fStyle.Texture = Nothing
 
-        Dim lTexts As String() = New String(5) {}
         lImgSettings.fTexts(0) = WADPreviewImageGeneration.GetAttrSafe(ln, "text0", "")
         lImgSettings.fTexts(1) = WADPreviewImageGeneration.GetAttrSafe(ln, "text1", "")
         lImgSettings.fTexts(2) = WADPreviewImageGeneration.GetAttrSafe(ln, "text2", "")
@@ -536,7 +534,6 @@ Public Class WADPreviewImageGeneration
         lImgSettings.fStyle.BGImage = Nothing
         lImgSettings.fStyle.Texture = Nothing
 
-        Dim lTexts As String() = New String(5) {}
         lImgSettings.fTexts(0) = WADPreviewImageGeneration.GetAttrSafe(ln, "text0", "")
         lImgSettings.fTexts(1) = WADPreviewImageGeneration.GetAttrSafe(ln, "text1", "")
         lImgSettings.fTexts(2) = WADPreviewImageGeneration.GetAttrSafe(ln, "text2", "")
@@ -791,8 +788,7 @@ Public Class WADPreviewImageGeneration
         ' exceptions reach the caller. The code below runs only on older backends and returns
         ' Nothing on any error.
         If info.Backend.isMinimumSP8 Then
-            GetSettingsForinstance = GetSettingsForInstanceSP8(iCanvasSrc, iTextureSrc, iStyleString, iDynBGImageKey, iSettingsInstance)
-            Return GetSettingsForinstance
+            Return GetSettingsForInstanceSP8(iCanvasSrc, iTextureSrc, iStyleString, iDynBGImageKey, iSettingsInstance)
         End If
         '' code for pre 8.0 releases
         Try

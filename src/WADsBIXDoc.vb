@@ -60,8 +60,7 @@ Public Class WADsBIXDoc
 
     Public Shared Function GetXPATHValueorDBNull(ByVal iParentNode As XmlElement, ByVal iXPath As String) As Object
 
-        Dim lValue As Object = BExXMLShared.GetXPATHValueOrDBNULL(iParentNode, BINamespaceManager.xmlnsmgr, iXPath)
-        Return lValue
+        Return BExXMLShared.GetXPATHValueOrDBNULL(iParentNode, BINamespaceManager.xmlnsmgr, iXPath)
     End Function
 
     ''' <summary>
@@ -812,8 +811,6 @@ Public Class WADsBIXDoc
         Dim lSibling As String
 
         lXPATH = iXMLNode.Name
-        Dim name As String = iXMLNode.Name
-        Dim llnamelen As Integer = name.Length
         If iXMLNode.HasAttribute("name") Then
             llocval = iXMLNode.GetAttribute("name")
         End If
@@ -1742,9 +1739,7 @@ Public Class WADsBIXDoc
             If iXMLNode.NodeType = XmlNodeType.Element Then
                 lhValue = CType(iXMLNode, XmlElement).GetAttribute("id", "")
                 If lhValue <> String.Empty Then
-                    If lhValue <> String.Empty Then
-                        lXPATH &= ("@id='" & (lhValue & "'"))
-                    End If
+                    lXPATH &= ("@id='" & (lhValue & "'"))
                 Else
                     Select Case iXMLNode.LocalName
                         Case "data_provider", "item"

@@ -214,15 +214,10 @@ Public Class WADsMessages
         ''' </summary>
         Friend Shared Function CreateMsg(ByVal iNode As XmlElement, Optional ByVal iDefaultTagLocation As String = Nothing) As XMLMsg
             Dim msgtype, msgclass, msgno, rawtext As String
-            Dim longtext As String = String.Empty
             If iNode.LocalName = "message" And iNode.NamespaceURI = "http://xml.sap.com/2005/01/bi/wad/metadata/internal1" Then
                 msgtype = iNode.GetAttribute("msgtype")
                 msgclass = iNode.GetAttribute("msgclass")
                 msgno = iNode.GetAttribute("msgno")
-                If iNode.HasAttribute("nodeAddress") Then
-                    longtext = iNode.GetAttribute("nodeAddress")
-                End If
-                longtext = String.Empty
                 Dim returnvalue As New XMLMsg(msgtype, msgclass, msgno)
                 returnvalue.rawtext = iNode.GetAttribute("text")
                 returnvalue.msgnodeAddress = iNode.GetAttribute("nodeAddress")
@@ -274,8 +269,6 @@ Public Class WADsMessages
                 Dim returnvalue As New XMLMsg(msgtype, msgclass, msgno)
                 returnvalue.msgnodeAddress = iNode.GetAttribute("nodeAddress")
                 returnvalue.rawtext = rawtext
-                Dim ParameterTextAsArrayList As New ArrayList
-                Dim ParameterAdressAsArraylist As New ArrayList
                 Dim iParamNode As XmlElement
                 Dim paramCounter As Integer = 0
                 ' Parameters are taken by position, and only the first four keep their text
@@ -402,7 +395,6 @@ Public Class WADsMessages
         Next
 
         Dim oldMessageNodes As XmlNodeList = msgdoc.SelectNodes("//h:msg", wadconst.BINamespaceManager.xmlnsmgr)
-        Dim cMsgs As New ArrayList
         For Each iMsgNode In oldMessageNodes
             Dim ciMsg As XMLMsg = XMLMsg.CreateMsg(iMsgNode, iDefaultTagLocation)
             AddMessage(iTgtDoc, ciMsg)

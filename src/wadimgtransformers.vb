@@ -537,10 +537,8 @@ Public Class WADImgTransformers
             Return Nothing
         Else
             Dim ImageKey As String = iTargetDirFN + ";" + iImgSettings.HashKey
-            Dim cachedImage As String
             If sGenImages.ContainsKey(ImageKey) Then
-                cachedImage = CStr(sGenImages(ImageKey))
-                Return cachedImage
+                Return CStr(sGenImages(ImageKey))
             Else
                 Dim l_StrFmt As New StringFormat
                 l_StrFmt.Alignment = StringAlignment.Near
