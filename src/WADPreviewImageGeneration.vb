@@ -56,9 +56,9 @@ Public Class WADPreviewImageGeneration
         mOnlyBackgroundOfThePreview = BExRegistryServices.GetRegAppSettingBool("WAD", "ONLYBACKGROUND", False)
 
         Try
-            sbmpUnknown = New Bitmap(String.Concat(WAD.WADconst.WADDirectories.WADMDLANGMIME_FN, "STDIMG\unknown_preview.gif"))
+            sbmpUnknown = New Bitmap(String.Concat(WAD.wadconst.WADDirectories.WADMDLANGMIME_FN, "STDIMG\unknown_preview.gif"))
         Catch ex1 As Exception
-            Log.Debug.Exception("$NAY: Resource not found " & WAD.WADconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\unknown_preview.gif", ex1)
+            Log.Debug.Exception("$NAY: Resource not found " & WAD.wadconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\unknown_preview.gif", ex1)
             sbmpUnknown = New Bitmap(100, 100)
         End Try
 
@@ -66,9 +66,9 @@ Public Class WADPreviewImageGeneration
         ' its only user here, runs only on SP8 backends.
         If info.Backend.isMinimumSP8 Then
             Try
-                sDefaultBackgroundForAllItems = New Bitmap(String.Concat(WAD.WADconst.WADDirectories.WADMDLANGMIME_FN, "STDIMG\default_bg_item.gif"))
+                sDefaultBackgroundForAllItems = New Bitmap(String.Concat(WAD.wadconst.WADDirectories.WADMDLANGMIME_FN, "STDIMG\default_bg_item.gif"))
             Catch ex1 As Exception
-                Log.Debug.Exception("$NAY: Resource not found " & WAD.WADconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\default_bg_item.gif", ex1)
+                Log.Debug.Exception("$NAY: Resource not found " & WAD.wadconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\default_bg_item.gif", ex1)
                 sDefaultBackgroundForAllItems = New Bitmap(sbmpUnknown)
             End Try
         Else
@@ -77,9 +77,9 @@ Public Class WADPreviewImageGeneration
 
         ' If loading fails, sGradeVertical is left as it was and nothing replaces it.
         Try
-            WADImgTransformers.sGradeVertical = New Bitmap(String.Concat(WAD.WADconst.WADDirectories.WADMDLANGMIME_FN, "STDIMG\gradevertical.bmp"))
+            WADImgTransformers.sGradeVertical = New Bitmap(String.Concat(WAD.wadconst.WADDirectories.WADMDLANGMIME_FN, "STDIMG\gradevertical.bmp"))
         Catch ex1 As Exception
-            Log.Debug.Exception("$NAY: Resource not found " & WAD.WADconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\gradevertical.bmp", ex1)
+            Log.Debug.Exception("$NAY: Resource not found " & WAD.wadconst.WADDirectories.WADMDLANGMIME_FN & "STDIMG\gradevertical.bmp", ex1)
         End Try
         sImgStyleText = New WADImgTransformers.BExImgStyle(Nothing)
         sImgStyleText.FGFonts = New Font() {WADImgTransformers.cItemFont0, WADImgTransformers.cItemFont1, _
@@ -425,11 +425,11 @@ Public Class WADPreviewImageGeneration
         Return (GetAttrSafe(iel, "withinTNT", "") <> "")
     End Function
 
-    Private Shared Function GetAttrSafe(ByVal iel As Xml.XmlElement, ByVal iAttrNAme As String, ByVal idefault As String) As String
+    Private Shared Function GetAttrSafe(ByVal iel As Xml.XmlElement, ByVal iAttrName As String, ByVal idefault As String) As String
         ' HasAttribute separates absent from empty: an attribute that is present with an empty
         ' value returns "", not idefault.
-        If iel.HasAttribute(iAttrNAme) Then
-            Return iel.GetAttribute(iAttrNAme)
+        If iel.HasAttribute(iAttrName) Then
+            Return iel.GetAttribute(iAttrName)
         Else
             Return idefault
         End If
@@ -752,11 +752,11 @@ Public Class WADPreviewImageGeneration
     Private Shared Function GetSettings(ByVal iCanvasSrc As String, ByVal iTextureSrc As String, _
                                         ByVal iStyleString As String, ByVal iDynBGImageKey As String, _
                                         ByVal iDefaultSettings As WADImgTransformers.BExImgSettings) As WADImgTransformers.BExImgSettings
-        ' The instance built from iDefaultSettings is the one that GetSettingsForinstance fills in
+        ' The instance built from iDefaultSettings is the one that GetSettingsForInstance fills in
         ' and returns.
         Dim lImgSettings As WADImgTransformers.BExImgSettings = New WADImgTransformers.BExImgSettings(iDefaultSettings)
 
-        lImgSettings = WADPreviewImageGeneration.GetSettingsForinstance(iCanvasSrc, iTextureSrc, iStyleString, iDynBGImageKey, lImgSettings)
+        lImgSettings = WADPreviewImageGeneration.GetSettingsForInstance(iCanvasSrc, iTextureSrc, iStyleString, iDynBGImageKey, lImgSettings)
 
         Return lImgSettings
     End Function
@@ -774,14 +774,14 @@ Public Class WADPreviewImageGeneration
                                         ByVal iStyleString As String, ByVal iDefaultStyle As WADImgTransformers.BExImgStyle) _
                                         As WADImgTransformers.BExImgSettings
         Dim lImgSettings As WADImgTransformers.BExImgSettings = New WADImgTransformers.BExImgSettings(iDefaultStyle)
-        lImgSettings = WADPreviewImageGeneration.GetSettingsForinstance(iCanvasSrc, iTextureSrc, iStyleString, "", lImgSettings)
+        lImgSettings = WADPreviewImageGeneration.GetSettingsForInstance(iCanvasSrc, iTextureSrc, iStyleString, "", lImgSettings)
         Return lImgSettings
     End Function
 
     ''' <summary>implementation of getsettings</summary>
     ''' <returns>iSettingsInstance whith style set accordingly</returns>
     ''' <remarks></remarks>
-    Private Shared Function GetSettingsForinstance(ByVal iCanvasSrc As String, ByVal iTextureSrc As String, _
+    Private Shared Function GetSettingsForInstance(ByVal iCanvasSrc As String, ByVal iTextureSrc As String, _
                                        ByVal iStyleString As String, ByVal iDynBGImageKey As String, _
                                        ByVal iSettingsInstance As WADImgTransformers.BExImgSettings) As WADImgTransformers.BExImgSettings
         ' From SP8 on, all the work is done in GetSettingsForInstanceSP8, which has no Try, so its

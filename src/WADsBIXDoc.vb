@@ -1038,27 +1038,27 @@ Public Class WADsBIXDoc
 
     ''' <summary>
     ''' Used for non-element children (text, comments and the like), copied shallow into
-    ''' cPArentNode's document.
+    ''' cParentNode's document.
     ''' </summary>
-    Private Shared Sub CloneAndCopyNode(ByVal isrcXMLNode As XmlNode, ByRef cPArentNode As XmlNode)
-        If cPArentNode Is Nothing Then
+    Private Shared Sub CloneAndCopyNode(ByVal isrcXMLNode As XmlNode, ByRef cParentNode As XmlNode)
+        If cParentNode Is Nothing Then
             'this is question, wether to clone unconnected subtree
             If isrcXMLNode.NodeType = XmlNodeType.Document Then
-                cPArentNode = New XmlDocument(CType(isrcXMLNode, XmlDocument).NameTable)
+                cParentNode = New XmlDocument(CType(isrcXMLNode, XmlDocument).NameTable)
             Else
-                cPArentNode = New XmlDocument(isrcXMLNode.OwnerDocument.NameTable)
+                cParentNode = New XmlDocument(isrcXMLNode.OwnerDocument.NameTable)
             End If
         End If
 
         Dim cXMLNode As XmlNode
         Dim lOrigOwnerDoc As XmlDocument
-        If cPArentNode.NodeType = XmlNodeType.Document Then
-            lOrigOwnerDoc = CType(cPArentNode, XmlDocument)
+        If cParentNode.NodeType = XmlNodeType.Document Then
+            lOrigOwnerDoc = CType(cParentNode, XmlDocument)
         Else
-            lOrigOwnerDoc = cPArentNode.OwnerDocument
+            lOrigOwnerDoc = cParentNode.OwnerDocument
         End If
         cXMLNode = lOrigOwnerDoc.ImportNode(isrcXMLNode, False)
-        cPArentNode.AppendChild(cXMLNode)
+        cParentNode.AppendChild(cXMLNode)
         Return
     End Sub
 

@@ -197,7 +197,7 @@ Public Class WADImgTransformers
         ''' This counter is per instance and starts at 1, so SetKey with an empty key always
         ''' produces "2".
         ''' </summary>
-        Private sKeyCnt As Integer = 1
+        Private mKeyCnt As Integer = 1
         Friend mKey As String
         Friend mSRC As String
         Private mStyleString As String
@@ -247,8 +247,8 @@ Public Class WADImgTransformers
 
         Private Sub SetKey(ByVal iKey As String)
             If iKey Is Nothing OrElse iKey = String.Empty Then
-                sKeyCnt += 1
-                mKey = sKeyCnt.ToString()
+                mKeyCnt += 1
+                mKey = mKeyCnt.ToString()
             Else
                 mKey = iKey
             End If
@@ -691,18 +691,18 @@ Public Class WADImgTransformers
 
                             Dim horz_TextSize As SizeF = grf.MeasureString(l_Text, horz_font)
 
-                            Dim Width_Correction As Integer = 0 'default
+                            Dim Height_Correction As Integer = 0 'default
                             ' Fonts taller than 20 pixels are moved up by their height minus 18.
                             ' Example: height 26 gives -8.
                             If (horz_font.Height > 20) Then
-                                Width_Correction = cTextXOffset - horz_font.Height
+                                Height_Correction = cTextXOffset - horz_font.Height
                             End If
 
 
                             If (iImgSettings.fStyle.Special And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
-                                grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_offs, Width_Correction + horz_Height_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), l_StrFmt)
+                                grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_offs, Height_Correction + horz_Height_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), l_StrFmt)
                             Else
-                                grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_offs, Width_Correction + horz_Height_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), sStringFormatLA)
+                                grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_offs, Height_Correction + horz_Height_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), sStringFormatLA)
                             End If
                             ' The first text advances the x offset by its width + 3, so the later
                             ' texts form a column to its right, each placed below the previous
@@ -860,9 +860,9 @@ Public Class WADImgTransformers
                 Dim horz_index As Integer = 0
                 Dim horz_color As Color = Color.Black
                 Dim horz_offs As Single = 1.0F
-                ' In this path horz_Widht_offs is the x offset and horz_offs is the y offset,
+                ' In this path horz_Width_offs is the x offset and horz_offs is the y offset,
                 ' which starts at 1.
-                Dim horz_Widht_offs As Single = 0.0F
+                Dim horz_Width_offs As Single = 0.0F
                 Dim horz_font As Font
                 For Each l_Text As String In iImgSettings.fTexts
 
@@ -882,19 +882,19 @@ Public Class WADImgTransformers
 
                     Dim horz_TextSize As SizeF = grf.MeasureString(l_Text, horz_font)
 
-                    Dim Width_Correction As Integer = 0 'default
+                    Dim Height_Correction As Integer = 0 'default
                     If (horz_font.Height > 20) Then
-                        Width_Correction = cTextXOffset - horz_font.Height
+                        Height_Correction = cTextXOffset - horz_font.Height
                     End If
 
 
                     If (iImgSettings.fStyle.Special And BExImgStyle.EnumImageGenEffect.NoTextClip) <> 0 Then
-                        grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_Widht_offs, Width_Correction + horz_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), l_StrFmt)
+                        grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_Width_offs, Height_Correction + horz_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), l_StrFmt)
                     Else
-                        grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_Widht_offs, Width_Correction + horz_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), sStringFormatLA)
+                        grf.DrawString(l_Text, horz_font, New SolidBrush(horz_color), New RectangleF(l_Border + iImgSettings.fStyle.TextXOffset + horz_Width_offs, Height_Correction + horz_offs + l_Border, Math.Min(horz_TextSize.Width, w - l_Border), Math.Min(horz_TextSize.Height, h - l_Border)), sStringFormatLA)
                     End If
                     If horz_index = 0 Then
-                        horz_Widht_offs += horz_TextSize.Width + 3
+                        horz_Width_offs += horz_TextSize.Width + 3
                     Else
                         horz_offs += horz_TextSize.Height
                     End If
