@@ -94,7 +94,7 @@ Public Class WADPreviewImageGeneration
         sImgSettingsItem.Size = New Size(160, 100)
         sImgStyleIFrame = New WADImgTransformers.BExImgStyle(sImgStyleText, "FRAME") 
 
-        sImgSettingsItem.fStyle.TextXOffset = 18 'yes, that is odd and this is just to get what the user gets in the browser 
+        sImgSettingsItem.fStyle.TextXOffset = WADImgTransformers.cTextXOffset 'yes, that is odd and this is just to get what the user gets in the browser 
 
         ' sImgSettingsItem and sImgStyleIFrame are created above while sImgStyleText still holds
         ' the item fonts, item colors and black border. From here on, sImgStyleText is turned into
