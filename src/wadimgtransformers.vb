@@ -17,7 +17,6 @@ Imports System.Text.RegularExpressions
 ''' relative to the target directory. MakeImage caches names by settings key; the SP8 path does not.
 ''' </summary>
 Public Class WADImgTransformers
-    Inherits Object
 
     Public Shared cColorTextHeadArea As Color = Color.WhiteSmoke
     Public Shared cColorTextHeadSeparatorLine As Color = Color.DarkBlue
